@@ -85,6 +85,19 @@ Public Class ANDownloader
 
     End Function
 
+    ' --------------------------------------------------------------------------------------
+    ' Sub, SubWriteInLog ( PSLogFile As String, PSMessage As String )
+    ' --------------------------------------------------------------------------------------
+    ' Purpose: Append one time-stamped line to the log file, creating the log's folder when
+    '          it is missing.
+
+    Private Sub SubWriteInLog(PSLogFile As String, PSMessage As String)
+
+        Directory.CreateDirectory(Path.GetDirectoryName(PSLogFile))
+        File.AppendAllText(PSLogFile, Now.ToString("yyyy-MM-dd HH:mm:ss") & " " & PSMessage & vbCrLf)
+
+    End Sub
+
     Private Sub ANDownloader_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing
     End Sub
 
@@ -250,9 +263,8 @@ Public Class ANDownloader
                             SubWriteInLog(GSLogFilename, "File size on disk after download :  " & LNAFileSize)
 
                         Else
-                            SubWriteInLog(GSLogFilename, "File Downloaded is good, file size match :  " & LNAFileSize & " = " & LNASizeDownload)
-
                             If LNAFileSize = LNASizeDownload Then
+                                SubWriteInLog(GSLogFilename, "File Downloaded is good, file size match :  " & LNAFileSize & " = " & LNASizeDownload)
                                 SubWriteInLog(GSLogFilename, "File size on disk after download :  " & LNAFileSize)
                                 SubPostANMessage(GsProject, 1000, 4)
 

@@ -534,8 +534,8 @@ Module Fnc_InfraPelronoNotes
 
         HttpPostPelronoNotes = ""
 
-        PsURl(0) = "https://svc1.inventory-hub.example/" & sUrl
-        PsURl(1) = "https://svc2.inventory-hub.example/" & sUrl
+        PsURl(0) = ConfigurationManager.AppSettings("PelronoNotesServer1") & sUrl
+        PsURl(1) = ConfigurationManager.AppSettings("PelronoNotesServer2") & sUrl
 
         For i = 0 To icount - 1
             ' Together with the pause in FnsPostWWW, each server attempt waits at least two
@@ -577,12 +577,12 @@ Module Fnc_InfraPelronoNotes
             PSReplaceIP = GetLocalIpAddress()
 
             PSMsg = "svc=apps&idx=" & GSNotesIDName & "&adrs=" & PSReplaceIP & "&prj=" & PSProject & "&acode=" & PIState & "&scode=" & PIStatus & "&uuid=" & GSNotesGuid
-            PSURl = "https://svc1.inventory-hub.example/updatedbsvc.asp"
+            PSURl = ConfigurationManager.AppSettings("PelronoNotesServer1") & "updatedbsvc.asp"
 
 
             sContent = FnsPostWWW(PSURl, PSMsg)
-            If sContent = "" Then
-                PSURl = "https://svc2.inventory-hub.example/updatedbsvc.asp"
+            If InStr(sContent, "update done", CompareMethod.Text) = 0 Then
+                PSURl = ConfigurationManager.AppSettings("PelronoNotesServer2") & "updatedbsvc.asp"
                 sContent = FnsPostWWW(PSURl, PSMsg)
             End If
 
