@@ -14,7 +14,8 @@ Module Program
 
     Sub Main(Args As String())
         For Each sEntry In Args.Skip(1)
-            GoStoreNums(sEntry.Split("="c)(0)) = sEntry.Split("="c)(1)
+            Dim sParts = sEntry.Split("="c)
+            GoStoreNums(sParts(0)) = sParts(1)
         Next
 
         Dim oListener As New HttpListener()
@@ -57,6 +58,11 @@ Module Program
         Return If(j < 0, sIdx.Substring(i), sIdx.Substring(i, j - i))
     End Function
 
+    ' A found value, in the form that the client looks for.
+    Private Function FnsRun(sName As String, sValue As String) As String
+        Return "<action><run " & sName & "=""" & sValue & """ /></action> update done"
+    End Function
+
     Private Function FnsAnswer(sPage As String, oFields As Dictionary(Of String, String)) As String
         Dim sSvc = FnsField(oFields, "svc").ToLowerInvariant()
         Dim sIdx = FnsField(oFields, "idx")
@@ -74,10 +80,10 @@ Module Program
                     Case "getlicence", "getlicencekey"
                         Return "licence refused"
                     Case "getlinktoidx"
-                        If GoUuids.TryGetValue(sHost, sValue) Then Return "<action><run linktoidx=""" & sValue & """ /></action> update done"
+                        If GoUuids.TryGetValue(sHost, sValue) Then Return FnsRun("linktoidx", sValue)
                         Return "unknown"
                     Case "getstorenum"
-                        If GoStoreNums.TryGetValue(FnsIdxPart(sIdx, 1), sValue) Then Return "<action><run storenum=""" & sValue & """ /></action> update done"
+                        If GoStoreNums.TryGetValue(FnsIdxPart(sIdx, 1), sValue) Then Return FnsRun("storenum", sValue)
                         Return "unknown"
                     Case Else
                         Return "update done"
@@ -86,7 +92,7 @@ Module Program
                 GoInventory(FnsField(oFields, "lp") & "|" & sIdx & "|" & FnsField(oFields, "idn")) = FnsField(oFields, "idv")
                 Return "update done"
             Case "getdbinv.asp"
-                If GoInventory.TryGetValue(FnsField(oFields, "db") & "|" & sIdx & "|" & FnsField(oFields, "idn"), sValue) Then Return "<action><run GetInvItem=""" & sValue & """ /></action> update done"
+                If GoInventory.TryGetValue(FnsField(oFields, "db") & "|" & sIdx & "|" & FnsField(oFields, "idn"), sValue) Then Return FnsRun("GetInvItem", sValue)
                 Return "unknown"
             Case "updaterole.asp"
                 GoRoles(sIdx & "|" & FnsField(oFields, "role")) = FnsField(oFields, "rolev")
