@@ -193,8 +193,8 @@ Public Class ANDownloader
             Label1.BeginInvoke(Sub() Label1.Text = "Downloading " & LsFileNameonly)
 
 
+            Dim LoHttpClient As HttpClient = New HttpClient
             Try
-                Dim LoHttpClient As HttpClient = New HttpClient
                 ' A HEAD request gives the expected size. Without a Content-Length header no file
                 ' is written and status 5 is posted.
                 Dim httpRequest As HttpRequestMessage = New HttpRequestMessage(HttpMethod.Head, LsDownLoadURL)
@@ -227,7 +227,7 @@ Public Class ANDownloader
                                 ' never written. A short stream ends through the check below and
                                 ' fails the size comparison.
                                 Do While LNDDownLoadSize < LNASizeDownload
-                                    length = Await TLStream.ReadAsync(buffer, 0, buffer.Length)
+                                    length = Await TLStream.ReadAsync(buffer, 0, CInt(Math.Min(buffer.Length, LNASizeDownload - LNDDownLoadSize)))
                                     If length = 0 Then Exit Do 'stream ended before the expected size
                                     Await destinationStream.WriteAsync(buffer, 0, length)
 
@@ -292,11 +292,13 @@ Public Class ANDownloader
                 SubPostANMessage(GsProject, 1000, 30)
                 SubWriteInLog(GSLogFilename, "Got an error: " & Ex.Message)
 
+            Finally
+                LoHttpClient.Dispose()
             End Try
 
             ' Wait 10 secondes before trying again
 
-            System.Threading.Thread.Sleep(CInt(10000))
+            Await Task.Delay(10000)
 
             ' End wait 
 

@@ -72,7 +72,7 @@ Module Fnc_InfraPelronoNotes
             End If
 
             ' Initialize the User name
-            GSNotesUserName = Environment.GetEnvironmentVariable("USERNAME").ToUpper
+            GSNotesUserName = If(Environment.GetEnvironmentVariable("USERNAME"), "").ToUpper
             If GSNotesUserName = "" Then
                 GSNotesUserName = Environment.UserName.ToString
             End If
@@ -86,7 +86,7 @@ Module Fnc_InfraPelronoNotes
             GSNotesGuid = GetPelronoNotesuuid()
 
             ' Initialize Computer names
-            GSNotesComputerName = Environment.GetEnvironmentVariable("COMPUTERNAME").ToUpper
+            GSNotesComputerName = If(Environment.GetEnvironmentVariable("COMPUTERNAME"), "").ToUpper
             If GSNotesComputerName = "" Then
                 GSNotesComputerName = Environment.MachineName.ToString
             End If
@@ -325,11 +325,11 @@ Module Fnc_InfraPelronoNotes
 
         If sItemClient Then
             sIdx = "_!0_255.255.255.255_!1_" & GSNotesIDName & "_!2_" & GSNotesIDName & "_!3_" & GSNotesIDName & "_!4_"
-            sPostData = "idx=" & sIdx & "&idn=" & sItem & "&idv=" & sItemValue & "&lp=" & LsLicenseProject
+            sPostData = "idx=" & sIdx & "&idn=" & Uri.EscapeDataString(sItem) & "&idv=" & Uri.EscapeDataString(sItemValue) & "&lp=" & LsLicenseProject
 
         Else
             sIdx = GetIdx()
-            sPostData = "idx=" & sIdx & "&idn=" & sItem & "&idv=" & sItemValue & "&uuid=" & GSNotesGuid & "&lp=" & LsLicenseProject
+            sPostData = "idx=" & sIdx & "&idn=" & Uri.EscapeDataString(sItem) & "&idv=" & Uri.EscapeDataString(sItemValue) & "&uuid=" & GSNotesGuid & "&lp=" & LsLicenseProject
         End If
         SendInvItem = HttpPostPelronoNotes("updatedbinv.asp", sPostData)
 
@@ -351,10 +351,10 @@ Module Fnc_InfraPelronoNotes
 
         If sItemClient Then
             sIdx = "_!0_255.255.255.255_!1_" + GSNotesIDName + "_!2_" + GSNotesIDName + "_!3_" & GSNotesIDName & "_!4_"
-            sPostData = "idx=" & sIdx & "&idn=" & sItem & "&db=" & DB
+            sPostData = "idx=" & sIdx & "&idn=" & Uri.EscapeDataString(sItem) & "&db=" & DB
         Else
             sIdx = GetIdx()
-            sPostData = "idx=" & sIdx & "&idn=" & sItem & "&uuid=" & GSNotesGuid & "&db=" & DB
+            sPostData = "idx=" & sIdx & "&idn=" & Uri.EscapeDataString(sItem) & "&uuid=" & GSNotesGuid & "&db=" & DB
         End If
 
         sData = HttpPostPelronoNotes("getdbinv.asp", sPostData)
@@ -597,7 +597,7 @@ Module Fnc_InfraPelronoNotes
 
         Dim sReponse As String = ""
         Dim baPostBytes As Byte()
-        baPostBytes = System.Text.Encoding.ASCII.GetBytes(PSMsg)
+        baPostBytes = System.Text.Encoding.UTF8.GetBytes(PSMsg)
 
         Dim requete As System.Net.WebRequest = Net.WebRequest.Create(PsURL)
         Threading.Thread.Sleep(1000)
@@ -671,6 +671,7 @@ Module Fnc_InfraPelronoNotes
 
             PSIniPath = sVE_user
         End If
+        If Not (rk Is Nothing) Then rk.Close()
 
 
         ' This overwrites the uppercased name set by SubInitVarNotesSet with the raw machine name.
@@ -692,7 +693,7 @@ Module Fnc_InfraPelronoNotes
         End If
 
         ' Initialize the User name
-        GSNotesUserName = Environment.GetEnvironmentVariable("USERNAME").ToUpper
+        GSNotesUserName = If(Environment.GetEnvironmentVariable("USERNAME"), "").ToUpper
 
         ' test si PelronoNotes est installé pour l'utilisateur connecté 
         PSIniPath = PSIniPath + "\Syrafen Health Solutions\PelronoNotes" + "\assystnotes.ini"

@@ -32,7 +32,7 @@ Module Program
             Dim oFields As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
             For Each sPair In sBody.Split("&"c)
                 Dim i = sPair.IndexOf("="c)
-                If i > 0 Then oFields(sPair.Substring(0, i)) = sPair.Substring(i + 1)
+                If i > 0 Then oFields(WebUtility.UrlDecode(sPair.Substring(0, i))) = WebUtility.UrlDecode(sPair.Substring(i + 1))
             Next
 
             Dim sReply = FnsAnswer(sPage.ToLowerInvariant(), oFields)

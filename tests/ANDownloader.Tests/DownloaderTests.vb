@@ -21,7 +21,8 @@ Public Class DownloaderTests
         Dim sAppData = GoFixture.NewAppData()
         Dim sTarget = Path.Combine(sAppData, "some.bin")
 
-        Dim oRun = GoFixture.RunDownloader("/prj=demo /url=" & GoFixture.FileUrl & "some.bin /downdir=" & sTarget, sAppData)
+        ' Started without USERNAME, as some launchers do: the framework's user name is taken.
+        Dim oRun = GoFixture.RunDownloader("/prj=demo /url=" & GoFixture.FileUrl & "some.bin /downdir=" & sTarget, sAppData, "USERNAME")
 
         Assert.True(oRun.WaitForExit(60000))
         Assert.Equal(PelronoNotesFixture.FileData, File.ReadAllBytes(sTarget))

@@ -55,6 +55,8 @@ Public Class PelronoNotesClientTests
         Assert.Equal("512GB", GetInvItem("DISK", "SRV1"))
         Assert.Equal("P-4", GetInvItem("PRINTER", "SRV1", True))
         Assert.Equal("", GetInvItem("PRINTER", "SRV1"))
+        Assert.Contains("update done", SendInvItem("R&D=1+1", "A&B=C+D", "SRV1"))
+        Assert.Equal("A&B=C+D", GetInvItem("R&D=1+1", "SRV1"))
     End Sub
 
     <Fact>

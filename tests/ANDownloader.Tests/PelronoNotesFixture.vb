@@ -57,11 +57,13 @@ Public Class PelronoNotesFixture
         oListener.Stop()
     End Function
 
-    ' Runs ANDownloader.exe as its users do, with ApplicationData at sAppData.
-    Public Function RunDownloader(sArgs As String, sAppData As String) As Process
+    ' Runs ANDownloader.exe as its users do, with ApplicationData at sAppData, and without the
+    ' environment variable sUnset if one is named.
+    Public Function RunDownloader(sArgs As String, sAppData As String, Optional sUnset As String = Nothing) As Process
         Dim oStart As New ProcessStartInfo("mono", "ANDownloader.exe " & sArgs) With {.UseShellExecute = False, .WorkingDirectory = Folder}
         oStart.EnvironmentVariables("APPDATA") = sAppData
         oStart.EnvironmentVariables("XDG_CONFIG_HOME") = sAppData
+        If sUnset IsNot Nothing Then oStart.EnvironmentVariables.Remove(sUnset)
         Return Process.Start(oStart)
     End Function
 
