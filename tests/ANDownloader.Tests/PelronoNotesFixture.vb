@@ -64,7 +64,11 @@ Public Class PelronoNotesFixture
         oStart.EnvironmentVariables("APPDATA") = sAppData
         oStart.EnvironmentVariables("XDG_CONFIG_HOME") = sAppData
         If sUnset IsNot Nothing Then oStart.EnvironmentVariables.Remove(sUnset)
-        Return Process.Start(oStart)
+        ' Xvfb may refuse programs that open the display at the same moment, so the next start
+        ' waits for this one's first log line, which it writes once its window is made.
+        Dim oRun = Process.Start(oStart)
+        WaitUntil(Function() File.Exists(LogOf(sAppData)) OrElse oRun.HasExited)
+        Return oRun
     End Function
 
     ' Starts the stand-in at the address of server 1 or 2 of the settings, in place of the one running.
