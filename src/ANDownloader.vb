@@ -45,43 +45,43 @@ Public Class ANDownloader
     End Sub
 
     ' --------------------------------------------------------------------------------------
-    ' Function, FnGetSParmValue ( LsParm As variant, LSSeachValue as variant ) as string
+    ' Function, FnGetSParmValue ( LsParm As variant, LSSearchValue as variant ) as string
     ' --------------------------------------------------------------------------------------
     ' Purpose: Function evaluate expression given to the function and return the string
     '          of given characters after the location of the value to seaarch
     '          Compare method is text. case unsenitive.
 
-    Private Function FnGetSParmValue(LsParm, LSSeachValue) As String
+    Private Function FnGetSParmValue(LsParm, LSSearchValue) As String
 
-        Dim LSSearchValue As String
+        Dim LSPaddedSearchValue As String
 
         Dim LiStart As Integer
         Dim LiEnd As Integer
 
-        Dim LvTmyResult As String
+        Dim LvResult As String
 
-        LSSearchValue = " " & LSSeachValue & " "
+        LSPaddedSearchValue = " " & LSSearchValue & " "
 
-        LvTmyResult = ""
+        LvResult = ""
 
-        FnGetSParmValue = Mid(Mid(LsParm & LSSearchValue, InStr(LsParm & LSSearchValue, LSSeachValue, CompareMethod.Text) + Len(LSSeachValue)), 1, InStr(Mid(LsParm & LSSearchValue, InStr(LsParm & LSSearchValue, LSSeachValue, CompareMethod.Text) + Len(LSSeachValue)), " ", CompareMethod.Text) - 1)
+        FnGetSParmValue = Mid(Mid(LsParm & LSPaddedSearchValue, InStr(LsParm & LSPaddedSearchValue, LSSearchValue, CompareMethod.Text) + Len(LSSearchValue)), 1, InStr(Mid(LsParm & LSPaddedSearchValue, InStr(LsParm & LSPaddedSearchValue, LSSearchValue, CompareMethod.Text) + Len(LSSearchValue)), " ", CompareMethod.Text) - 1)
 
         ' The key is searched for in the command line with " key " appended, so it is always
         ' found; when the option is missing, the hit is the appended copy and the value stays
         ' empty. Example: "app.exe /prj=abc /url=x" with "/prj=" gives LiStart 14.
-        LiStart = InStr(LsParm & LSSearchValue, LSSeachValue, CompareMethod.Text) + Len(LSSeachValue)
+        LiStart = InStr(LsParm & LSPaddedSearchValue, LSSearchValue, CompareMethod.Text) + Len(LSSearchValue)
         ' A value ends at the next " /", and the appended copy supplies one after the last option.
         ' A value may hold plain spaces but not " /". In the example LiEnd is 17, giving "abc".
-        LiEnd = InStr(LiStart, LsParm & LSSearchValue, " /", CompareMethod.Text)
+        LiEnd = InStr(LiStart, LsParm & LSPaddedSearchValue, " /", CompareMethod.Text)
 
         ' A missing or empty option leaves LiEnd at 0 or equal to LiStart, and an empty string is
         ' returned.
         If LiStart < LiEnd Then
-            LvTmyResult = Mid(LsParm, LiStart, LiEnd - LiStart)
+            LvResult = Mid(LsParm, LiStart, LiEnd - LiStart)
 
         End If
 
-        FnGetSParmValue = LvTmyResult
+        FnGetSParmValue = LvResult
 
     End Function
 
@@ -129,22 +129,18 @@ Public Class ANDownloader
 #Region "ASYNC MAIN PRCESSING RUNNING"
 
     ''' <summary>
-    ''' Started from Load on the UI thread. Each Await resumes there, so the Sleep below blocks the
-    ''' window.
+    ''' Started from Load on the UI thread. Each Await resumes there, and the wait between attempts
+    ''' leaves the window free.
     ''' </summary>
     Private Async Sub SubDoWork(PSCommandLine As String)
 
-        Dim LsGetCommandResult As String
         Dim LsDownLoadURL As String
         Dim LsDownLoadDir As String
 
-        ' Get Application Command Line input
-        LsGetCommandResult = PSCommandLine
-
-        GsProject = UCase(FnGetSParmValue(LsGetCommandResult, "/prj="))
-        Dim LsProjectType = FnGetSParmValue(LsGetCommandResult, "/prjtype=")
-        LsDownLoadURL = FnGetSParmValue(LsGetCommandResult, "/url=")
-        LsDownLoadDir = FnGetSParmValue(LsGetCommandResult, "/downdir=")
+        GsProject = UCase(FnGetSParmValue(PSCommandLine, "/prj="))
+        Dim LsProjectType = FnGetSParmValue(PSCommandLine, "/prjtype=")
+        LsDownLoadURL = FnGetSParmValue(PSCommandLine, "/url=")
+        LsDownLoadDir = FnGetSParmValue(PSCommandLine, "/downdir=")
         ' Quotes are removed because the path may be quoted to hold spaces.
         LsDownLoadDir = LsDownLoadDir.Replace("""", "")
 
@@ -171,7 +167,7 @@ Public Class ANDownloader
 
         ' Log file in the user's application data directory. Keep all the user command and errors generated in it
 
-        SubWriteInLog(GSLogFilename, "Input Command :  " & Mid(LsGetCommandResult, IIf(InStr(LsGetCommandResult, """ ", CompareMethod.Text), InStr(LsGetCommandResult, """ ", CompareMethod.Text) + 2, 1)))
+        SubWriteInLog(GSLogFilename, "Input Command :  " & Mid(PSCommandLine, IIf(InStr(PSCommandLine, """ ", CompareMethod.Text), InStr(PSCommandLine, """ ", CompareMethod.Text) + 2, 1)))
 
         Dim LOFileInfo As FileInfo
         Dim LNAFileSize As Long
