@@ -74,7 +74,7 @@ Module Fnc_InfraPelronoNotes
             ' Initialize the User name
             GSNotesUserName = If(Environment.GetEnvironmentVariable("USERNAME"), "").ToUpper
             If GSNotesUserName = "" Then
-                GSNotesUserName = Environment.UserName.ToString
+                GSNotesUserName = Environment.UserName
             End If
             ' The French name of the local system account is mapped to SYSTEM so the SYSTEM test
             ' in GetPelronoNotesuuid matches it. Option Compare Text makes this comparison ignore
@@ -88,7 +88,7 @@ Module Fnc_InfraPelronoNotes
             ' Initialize Computer names
             GSNotesComputerName = If(Environment.GetEnvironmentVariable("COMPUTERNAME"), "").ToUpper
             If GSNotesComputerName = "" Then
-                GSNotesComputerName = Environment.MachineName.ToString
+                GSNotesComputerName = Environment.MachineName
             End If
 
 
@@ -468,7 +468,7 @@ Module Fnc_InfraPelronoNotes
         sNotesUser = GSNotesUserName
 
         ' A machine account name such as PC01$ is treated as the system account.
-        If sNotesUser = Environment.MachineName.ToString + "$" Then
+        If sNotesUser = Environment.MachineName + "$" Then
             sNotesUser = "SYSTEM"
         End If
 
@@ -595,7 +595,7 @@ Module Fnc_InfraPelronoNotes
     '---------------------------------------------------------------------
     Private Function FnsPostWWW(ByRef PsURL As String, ByRef PSMsg As String) As String
 
-        Dim sReponse As String = ""
+        Dim sReturn As String = ""
         Dim baPostBytes As Byte()
         baPostBytes = System.Text.Encoding.UTF8.GetBytes(PSMsg)
 
@@ -609,7 +609,6 @@ Module Fnc_InfraPelronoNotes
             ' once, and both the length and the write use the same array.
             requete.ContentLength = baPostBytes.Length
             requete.ContentType = "application/x-www-form-urlencoded"
-            requete.Credentials = System.Net.CredentialCache.DefaultCredentials
 
 
             Dim dataStream As System.IO.Stream = requete.GetRequestStream()
@@ -627,18 +626,18 @@ Module Fnc_InfraPelronoNotes
             resp.Close()
             ' verification retour update done
             If sResponse.IndexOf("update done", StringComparison.InvariantCultureIgnoreCase) <> -1 Then
-                sReponse = sResponse
+                sReturn = sResponse
             End If
 
         Catch ex As Exception
             'On n'a pas obtenu de reponse ( erreur 500 par ex. )
             If TypeOf ex Is System.Net.WebException Then
-                sReponse = "ERROR:" & "....Erreur de connexion au serveur, vérifier la connexion réseau du poste"
+                sReturn = "ERROR:" & "....Erreur de connexion au serveur, vérifier la connexion réseau du poste"
             Else
-                sReponse = "ERROR:" & "....Internal error 500 with URL " & PsURL
+                sReturn = "ERROR:" & "....Internal error 500 with URL " & PsURL
             End If
         End Try
-        Return sReponse
+        Return sReturn
 
     End Function
 
@@ -652,7 +651,6 @@ Module Fnc_InfraPelronoNotes
         ' read the file in ssystnotes user appdata folder
         Dim PSIniPath As String
         Dim rk As Microsoft.Win32.RegistryKey
-        Dim sVE_user As String
 
         ' This has an effect only on the first call. The statements below then overwrite several
         ' of its results.
@@ -667,9 +665,7 @@ Module Fnc_InfraPelronoNotes
         ' When an APPDATA value exists under Volatile Environment, it replaces the framework's
         ' roaming folder.
         If Not (rk Is Nothing) AndAlso Not (rk.GetValue("APPDATA") Is Nothing) Then
-            sVE_user = rk.GetValue("APPDATA")
-
-            PSIniPath = sVE_user
+            PSIniPath = rk.GetValue("APPDATA")
         End If
         If Not (rk Is Nothing) Then rk.Close()
 
